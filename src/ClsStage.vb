@@ -35,7 +35,7 @@ Public Class ClsStage
                     stpc.Left = item.Left
                     stpc.Width = item.Width
                     stpc.Height = item.Height
-                    stpc.Specific.Caption = "Project Currecy"
+                    stpc.Specific.Caption = "Project Currency"
                     item = ObjForm.Items.Item("234000049")
                     Dim txt_pc As SAPbouiCOM.Item = ObjForm.Items.Add("txt_pc", 16)
                     txt_pc.Top = item.Top + 15
@@ -208,14 +208,14 @@ Public Class ClsStage
             For j As Integer = 0 To oRecordSet.RecordCount - 1
                 ' TYP 22 amounts go into totalinv, which is written to U_IKOPEN. TYP 18 amounts go
                 ' into totaltot, which is written to U_IKINV.
-                If oRecordSet.Fields.Item("TYP").Value = 22 And oDBs_Detail.GetValue("Total", j) <> 0 Then
+                If oRecordSet.Fields.Item("TYP").Value = 22 And oRecordSet.Fields.Item("Total").Value <> 0 Then
                     Dim qrry2 As String
                     qrry2 = "select ""Rate"" from ""ORTT"" where ""RateDate""=" + "'" + oRecordSet.Fields.Item("DocDate").Value + "'" + "and ""Currency""=" + "'" + Replace(oDBs_Head.GetValue("U_IKCURR", 0), "'", "''") + "'"
                     oRecordSet1.DoQuery(qrry2)
                     ' The amount is divided by the rate for the document's own date, not the
                     ' project rate. For example, Total 1000 at Rate 4 adds 250 to the row.
                     totalinv = totalinv + (oRecordSet.Fields.Item("Total").Value / oRecordSet1.Fields.Item("Rate").Value)
-                ElseIf oRecordSet.Fields.Item("TYP").Value = 18 And oDBs_Detail.GetValue("Total", j) Then
+                ElseIf oRecordSet.Fields.Item("TYP").Value = 18 And oRecordSet.Fields.Item("Total").Value <> 0 Then
                     Dim qrry2 As String
                     qrry2 = "select ""Rate"" from ""ORTT"" where ""RateDate""=" + "'" + oRecordSet.Fields.Item("DocDate").Value + "'" + "and ""Currency""=" + "'" + Replace(oDBs_Head.GetValue("U_IKCURR", 0), "'", "''") + "'"
                     oRecordSet1.DoQuery(qrry2)

@@ -91,6 +91,8 @@ Module SOLRAVEL
                 Catch ex As Exception
                 End Try
                 Select Case pVal.MenuUID
+                    Case "IK_TASK"
+                        If pVal.BeforeAction = False Then objUtilities.SAPXML("IK_TASK.xml", "IK_TASK")
                 End Select
             Catch ex As Exception
 

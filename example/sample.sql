@@ -1,0 +1,20 @@
+-- The sample company: a project of two stages, with the add-on's fields and tasks in place.
+-- Dates are 'yyyyMMdd' text, as the client gives them.
+CREATE TABLE ORTT (RateDate TEXT, Currency TEXT, Rate FLOAT);
+INSERT INTO ORTT VALUES ('20260101', 'EUR', 4), ('20260110', 'EUR', 5), ('20260120', 'EUR', 4), ('20260201', 'EUR', 3);
+CREATE TABLE PMC2 (StageID INTEGER, Name TEXT);
+INSERT INTO PMC2 VALUES (1, 'Design'), (2, 'Construction');
+CREATE TABLE "@IK_TASK" (Code TEXT PRIMARY KEY, Name TEXT, U_IKSID TEXT);
+INSERT INTO "@IK_TASK" VALUES ('1', 'Drawings', '1'), ('2', 'Permits', '1'), ('3', 'Foundation', '2');
+CREATE TABLE OPMG (AbsEntry INTEGER, NAME TEXT, START TEXT, CLOSING TEXT, U_IKCURR TEXT, U_IKERATE FLOAT, U_IKGLAC TEXT);
+INSERT INTO OPMG VALUES (1, 'Office building', '20260101', '20261231', 'EUR', NULL, NULL);
+CREATE TABLE PMG1 (AbsEntry INTEGER, LineId INTEGER, StageID INTEGER, START TEXT, CLOSE TEXT, EXPCOSTS FLOAT,
+  U_IKTASK TEXT, U_IKPC FLOAT, U_IKOPEN FLOAT, U_IKINV FLOAT, U_IKONVAT FLOAT, U_IKINVAT FLOAT);
+INSERT INTO PMG1 (AbsEntry, LineId, StageID, START, CLOSE, EXPCOSTS) VALUES (1, 1, 1, '20260101', '20260331', 1000), (1, 2, 2, NULL, NULL, 2000);
+-- The project's documents: stage 2's come after stage 1's, whose purchase order has a zero total.
+CREATE TABLE PMG4 (AbsEntry INTEGER, LineId INTEGER, TYP INTEGER, DOCNUM INTEGER, DocDate TEXT, Total FLOAT);
+INSERT INTO PMG4 VALUES (1, 1, 22, 1, '20260105', 0), (1, 1, 18, 2, '20260110', 1000), (1, 2, 22, 3, '20260120', 1600), (1, 2, 18, 4, '20260201', 1000);
+CREATE TABLE OPOR (DocNum INTEGER, DocTotal FLOAT);
+INSERT INTO OPOR VALUES (1, 0), (3, 1700);
+CREATE TABLE OPCH (DocNum INTEGER, DocTotal FLOAT);
+INSERT INTO OPCH VALUES (2, 1150), (4, 1150);
