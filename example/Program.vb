@@ -104,7 +104,8 @@ Public Module Program
         Dim order As Form = client.OpenForm("142")
         Console.WriteLine("Purchase order: button pressed, went through: {0}", client.RaiseItemEvent(order.UniqueID, BoEventTypes.et_ITEM_PRESSED, "1"))
 
-        Console.WriteLine("Client shuts down")
+        client.RaiseAppEvent(BoAppEventTypes.aet_FontChanged)
+        Console.WriteLine("Client font changed, then shuts down")
         client.RaiseAppEvent(BoAppEventTypes.aet_ShutDown)
         Console.WriteLine("The add-on did not end the process")
         Environment.Exit(1)

@@ -119,11 +119,13 @@ Public Class ClsStage
                         Dim enddate As String = oDBs_Head.GetValue("START", 0)
                         Dim query As String
                         ' The rate is looked up for the project START date exactly as the data
-                        ' source returns it. Quotes in the currency code are doubled.
+                        ' source returns it. Quotes in the currency code are doubled. With no rate
+                        ' row, as for the local currency, the rate is 1.
                         query = "select ""rate"" from ""ortt"" where ""ratedate""=" & "'" & enddate & "'" & " and ""Currency""=" & "'" + Replace(CStr(doctype), "'", "''") + "'"
                         oRecordSet.DoQuery(query)
                         Dim rcnt As Object = oRecordSet.RecordCount
-                        Dim rate As Double = oRecordSet.Fields.Item("rate").Value
+                        Dim rate As Double = If(rcnt = 0, 1, oRecordSet.Fields.Item("rate").Value)
+                        ObjForm.Items.Item("txt_er").Enabled = True
                         ObjForm.Items.Item("txt_er").Specific.value = rate.ToString
                         ' Clicking 234000013 moves focus off the currency field first, because an
                         ' item that has focus cannot be disabled.
@@ -166,7 +168,7 @@ Public Class ClsStage
 
             End Select
         Catch ex As Exception
-
+            oApplication.SetStatusBarMessage(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
         End Try
     End Sub
     Public Sub FormDataEvent(ByRef BusinessObjectInfo As SAPbouiCOM.BusinessObjectInfo, ByRef BubbleEvent As Boolean)
@@ -183,7 +185,7 @@ Public Class ClsStage
                     End If
             End Select
         Catch ex As Exception
-
+            oApplication.SetStatusBarMessage(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
         End Try
     End Sub
     Sub calcamt()
@@ -213,13 +215,14 @@ Public Class ClsStage
                     qrry2 = "select ""Rate"" from ""ORTT"" where ""RateDate""=" + "'" + oRecordSet.Fields.Item("DocDate").Value + "'" + "and ""Currency""=" + "'" + Replace(oDBs_Head.GetValue("U_IKCURR", 0), "'", "''") + "'"
                     oRecordSet1.DoQuery(qrry2)
                     ' The amount is divided by the rate for the document's own date, not the
-                    ' project rate. For example, Total 1000 at Rate 4 adds 250 to the row.
-                    totalinv = totalinv + (oRecordSet.Fields.Item("Total").Value / oRecordSet1.Fields.Item("Rate").Value)
+                    ' project rate. For example, Total 1000 at Rate 4 adds 250 to the row. With no
+                    ' rate row, as for the local currency, the rate is 1.
+                    totalinv = totalinv + (oRecordSet.Fields.Item("Total").Value / If(oRecordSet1.RecordCount = 0, 1, oRecordSet1.Fields.Item("Rate").Value))
                 ElseIf oRecordSet.Fields.Item("TYP").Value = 18 And oRecordSet.Fields.Item("Total").Value <> 0 Then
                     Dim qrry2 As String
                     qrry2 = "select ""Rate"" from ""ORTT"" where ""RateDate""=" + "'" + oRecordSet.Fields.Item("DocDate").Value + "'" + "and ""Currency""=" + "'" + Replace(oDBs_Head.GetValue("U_IKCURR", 0), "'", "''") + "'"
                     oRecordSet1.DoQuery(qrry2)
-                    totaltot = totaltot + (oRecordSet.Fields.Item("Total").Value / oRecordSet1.Fields.Item("Rate").Value)
+                    totaltot = totaltot + (oRecordSet.Fields.Item("Total").Value / If(oRecordSet1.RecordCount = 0, 1, oRecordSet1.Fields.Item("Rate").Value))
                 End If
                 oRecordSet.MoveNext()
             Next
@@ -244,10 +247,9 @@ Public Class ClsStage
         oRecordSet2 = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
         Dim qrry As String
-        ' These totals are Integer, so each running sum is rounded to a whole number when it is
-        ' assigned (250.6 is stored as 251). Unlike calcamt, nothing here rounds to two decimals.
-        Dim totaltot As Integer
-        Dim totalinv As Integer
+        ' As in calcamt, the sums are rounded to 2 decimals only when they are written.
+        Dim totaltot As Double
+        Dim totalinv As Double
         For i As Integer = 1 To objmatrix.VisualRowCount - 1
             qrry = "SELECT ""TYP"", ""Total"", ""DocDate"",""DOCNUM""  FROM PMG4  Where ""AbsEntry""=" + "'" + oDBs_Head.GetValue("AbsEntry", 0).ToString() + "'" + " and ""LineId""=" + "'" + CStr(i) + "'"
             oRecordSet.DoQuery(qrry)
@@ -260,20 +262,20 @@ Public Class ClsStage
                     ' line Total. TYP 22 rows are looked up in OPOR and TYP 18 rows in OPCH.
                     qrry2 = "select ""DocTotal"" from ""OPOR"" where ""DocNum""=" + "'" + oRecordSet.Fields.Item("DOCNUM").Value.ToString + "'"
                     oRecordSet2.DoQuery(qrry2)
-                    totalinv = totalinv + (oRecordSet2.Fields.Item("DocTotal").Value / oRecordSet1.Fields.Item("Rate").Value)
+                    totalinv = totalinv + (oRecordSet2.Fields.Item("DocTotal").Value / If(oRecordSet1.RecordCount = 0, 1, oRecordSet1.Fields.Item("Rate").Value))
                 ElseIf oRecordSet.Fields.Item("TYP").Value = 18 And oRecordSet.Fields.Item("Total").Value <> 0 Then
                     Dim qrry2 As String
                     qrry2 = "select ""Rate"" from ""ORTT"" where ""RateDate""=" + "'" + oRecordSet.Fields.Item("DocDate").Value + "'" + "and ""Currency""=" + "'" + Replace(oDBs_Head.GetValue("U_IKCURR", 0), "'", "''") + "'"
                     oRecordSet1.DoQuery(qrry2)
                     qrry2 = "select ""DocTotal"" from ""OPCH"" where ""DocNum""=" + "'" + oRecordSet.Fields.Item("DOCNUM").Value.ToString + "'"
                     oRecordSet2.DoQuery(qrry2)
-                    totaltot = totaltot + (oRecordSet2.Fields.Item("DocTotal").Value / oRecordSet1.Fields.Item("Rate").Value)
+                    totaltot = totaltot + (oRecordSet2.Fields.Item("DocTotal").Value / If(oRecordSet1.RecordCount = 0, 1, oRecordSet1.Fields.Item("Rate").Value))
                 End If
                 oRecordSet.MoveNext()
             Next
-            objmatrix.Columns.Item("U_IKINVAT").Cells.Item(i).Specific.value() = totaltot
+            objmatrix.Columns.Item("U_IKINVAT").Cells.Item(i).Specific.value() = Math.Round(totaltot, 2)
             totaltot = 0
-            objmatrix.Columns.Item("U_IKONVAT").Cells.Item(i).Specific.value() = totalinv
+            objmatrix.Columns.Item("U_IKONVAT").Cells.Item(i).Specific.value() = Math.Round(totalinv, 2)
             totalinv = 0
         Next
         ObjForm.Items.Item("234000013").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
@@ -283,7 +285,7 @@ Public Class ClsStage
         Dim ochoos As SAPbouiCOM.ChooseFromListCollection
         Dim ochoosrcd As SAPbouiCOM.ChooseFromList
         Dim ochoospara As SAPbouiCOM.ChooseFromListCreationParams
-        ObjForm = oApplication.Forms.GetForm("234000045", Nothing)
+        ObjForm = oApplication.Forms.GetForm("234000045", oApplication.Forms.ActiveForm.TypeCount)
         ochoos = ObjForm.ChooseFromLists
         ochoospara = oApplication.CreateObject(SAPbouiCOM.BoCreatableObjectType.cot_ChooseFromListCreationParams)
         ochoospara.MultiSelection = False
@@ -303,8 +305,8 @@ Public Class ClsStage
         oCFL = ObjForm.ChooseFromLists.Item(sCFL_ID)
         Dim oDT As SAPbouiCOM.DataTable
         ' With MultiSelection off, only row 0 of SelectedObjects is read. If nothing is chosen,
-        ' SelectedObjects is Nothing and the GetValue calls throw. The callers' Try blocks, or the
-        ' outer handler, absorb this.
+        ' SelectedObjects is Nothing and the GetValue calls throw. The Try blocks around them
+        ' absorb this.
         oDT = oCFLEvento.SelectedObjects
 
         ObjForm = oApplication.Forms.Item(pVal.FormUID)

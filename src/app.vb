@@ -37,9 +37,9 @@ Module SOLRAVEL
 
     Private Sub oApplication_AppEvent(ByVal EventType As SAPbouiCOM.BoAppEventTypes) Handles oApplication.AppEvent
         Select Case EventType
-            ' A font change is handled like shutdown: menus are removed, the DI connection is
+            ' On a company change, server end or shutdown, menus are removed, the DI connection is
             ' closed, then End stops the process at once.
-            Case SAPbouiCOM.BoAppEventTypes.aet_CompanyChanged, SAPbouiCOM.BoAppEventTypes.aet_ServerTerminition, SAPbouiCOM.BoAppEventTypes.aet_ShutDown, SAPbouiCOM.BoAppEventTypes.aet_FontChanged
+            Case SAPbouiCOM.BoAppEventTypes.aet_CompanyChanged, SAPbouiCOM.BoAppEventTypes.aet_ServerTerminition, SAPbouiCOM.BoAppEventTypes.aet_ShutDown
                 objUtilities.SAPXML("RemoveMenu.xml", "")
                 oCompany.Disconnect()
                 System.Windows.Forms.Application.Exit()

@@ -270,9 +270,9 @@ Public Class Form
     ' Builds the form from its batch XML: its data sources, items, captions, bindings and
     ' matrix columns.
     Friend Sub New(x As XmlElement, Forms As Forms)
-        UniqueID = x.GetAttribute("uid")
         TypeEx = x.GetAttribute("FormType")
         TypeCount = Forms.Where(Function(f) f.TypeEx = x.GetAttribute("FormType")).Count + 1
+        UniqueID = x.GetAttribute("uid") & If(TypeCount > 1, CStr(TypeCount), "")
         For Each source As XmlElement In x.SelectNodes("datasources/dbdatasources/action/datasource")
             DataSources.DBDataSources.Add(source.GetAttribute("tablename"))
         Next
@@ -357,6 +357,8 @@ Public Class EditText
             Return Source.GetValue(DataBind.Alias, Source.Offset)
         End Get
         Set(v As String)
+            ' As in the client, a disabled field takes no value.
+            If Cells Is Nothing AndAlso Form.Items.Any(Function(i) i.Specific Is Me AndAlso Not i.Enabled) Then Throw New InvalidOperationException("The item is disabled")
             If Cells IsNot Nothing Then
                 Cells(ColUID) = v
             ElseIf DataBind.TableName = "" Then

@@ -43,14 +43,14 @@ Public Class JobTests
         Using example As Diagnostics.Process = Diagnostics.Process.Start(run)
             Dim output As String = example.StandardOutput.ReadToEnd()
             example.WaitForExit()
-            Assert.EndsWith("Client shuts down" & vbLf & "Ended: menu entry left: False; company connected: False" & vbLf, output)
+            Assert.EndsWith("Client font changed, then shuts down" & vbLf & "Ended: menu entry left: False; company connected: False" & vbLf, output)
             Assert.Equal(0, example.ExitCode)
         End Using
     End Sub
 
     <Fact> Sub ProjectFormGetsItsFields()
-        Start()
-        Dim form As Form = client.OpenForm("234000045")
+        Start().OpenForm("234000045")
+        Dim form As Form = client.OpenForm("234000045") ' a second project form
         Dim fields = {"stpc", "ster", "stgl"}.Select(Function(label) form.Items.Item(label).Specific.Caption & ": " & form.Items.Item(label).LinkTo)
         Dim bindings = {"txt_pc", "txt_er", "txt_gl"}.Select(Function(uid) form.Items.Item(uid).Specific.DataBind.Alias & " " & form.Items.Item(uid).Specific.ChooseFromListUID & " " & form.Items.Item(uid).Enabled)
         Assert.Equal({"Project Currency: txt_pc", "Exchange Rate: txt_er", "G/L Account: txt_gl"}, fields)
@@ -66,6 +66,9 @@ Public Class JobTests
         Assert.Equal("EUR 4", form.Items.Item("txt_pc").Specific.Value & " " & form.Items.Item("txt_er").Specific.Value)
         ' Stage 2's documents follow stage 1's zero-total order in PMG4; each is over its own date's rate.
         Assert.Equal({"0 200", "400 333.33"}, Cells(form, {"U_IKOPEN", "U_IKINV"}, 2))
+        ' The local currency has no rate rows; its rate is 1.
+        Choose(client, "txt_pc", "", 0, "CurrCode", "PLN")
+        Assert.Equal({"1", "0 1000", "1600 1000"}, Cells(form, {"U_IKOPEN", "U_IKINV"}, 2).Prepend(form.Items.Item("txt_er").Specific.Value))
     End Sub
 
     <Fact> Sub AccountChoiceFillsTheAccount()
@@ -107,7 +110,7 @@ Public Class JobTests
     <Fact> Sub LoadedProjectGetsTotalsWithoutAndWithTaxButTheLastRow()
         Dim form As Form = Project()
         Assert.False(form.Items.Item("txt_er").Enabled)
-        Assert.Equal({"0 200 0 230", "400 333.33 425 383", "   "}, Cells(form, {"U_IKOPEN", "U_IKINV", "U_IKONVAT", "U_IKINVAT"}, 3))
+        Assert.Equal({"0 200 0 230", "400 333.33 425 383.33", "   "}, Cells(form, {"U_IKOPEN", "U_IKINV", "U_IKONVAT", "U_IKINVAT"}, 3))
     End Sub
 
     <Fact> Sub RightClickRemovesCloseAndReportsErrors()
