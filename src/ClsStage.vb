@@ -124,7 +124,8 @@ Public Class ClsStage
                         query = "select ""rate"" from ""ortt"" where ""ratedate""=" & "'" & enddate & "'" & " and ""Currency""=" & "'" + Replace(CStr(doctype), "'", "''") + "'"
                         oRecordSet.DoQuery(query)
                         Dim rcnt As Object = oRecordSet.RecordCount
-                        Dim rate As Double = If(rcnt = 0, 1, oRecordSet.Fields.Item("rate").Value)
+                        Dim rate As Double = oRecordSet.Fields.Item("rate").Value
+                        If rcnt = 0 Then rate = 1
                         ObjForm.Items.Item("txt_er").Enabled = True
                         ObjForm.Items.Item("txt_er").Specific.value = rate.ToString
                         ' Clicking 234000013 moves focus off the currency field first, because an

@@ -97,19 +97,13 @@ Namespace Global.SAPbobsCOM
             End Get
         End Property
 
-        Public ReadOnly Property EoF As Boolean
-            Get
-                Return Position >= RecordCount
-            End Get
-        End Property
-
         Public Sub MoveNext()
             Position += 1
         End Sub
 
         ' The current record's value; Nothing past the last record or for a null.
         Friend Function Value(Index As Object) As Object
-            If EoF Then Return Nothing
+            If Position >= RecordCount Then Return Nothing
             Dim v As Object = Table.Rows(Position)(Index)
             Return If(IsDBNull(v), Nothing, v)
         End Function

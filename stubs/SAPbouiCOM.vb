@@ -534,7 +534,7 @@ Public Class DBDataSource
         Records(RecordNumber)(Index) = Value
     End Sub
 
-    Public Sub InsertRecord(RecordNumber As Integer)
+    Friend Sub InsertRecord(RecordNumber As Integer)
         Records.Insert(RecordNumber, NewRecord())
     End Sub
 
