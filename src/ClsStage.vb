@@ -23,7 +23,7 @@ Public Class ClsStage
                     oColumn4 = oColumns4.Item("U_IKTASK")
                     ' The CFL has to exist on the form before a column or field can refer to its
                     ' UID.
-                    AddChooseFromList1("CFL_TASK", "IK_TASK")
+                    AddChooseFromList("CFL_TASK", "IK_TASK")
                     oColumn4.ChooseFromListUID = "CFL_TASK"
                     oColumn4.ChooseFromListAlias = "Name"
 
@@ -47,7 +47,7 @@ Public Class ClsStage
                     txtedit = ObjForm.Items.Item("txt_pc").Specific
                     ' Binding to OPMG.U_IKCURR saves the currency with the project record.
                     txtedit.DataBind.SetBound(True, "OPMG", "U_IKCURR")
-                    AddChooseFromList1("CFL_PC", "37")
+                    AddChooseFromList("CFL_PC", "37")
                     txtedit.ChooseFromListUID = "CFL_PC"
                     txtedit.ChooseFromListAlias = "CurrCode"
 
@@ -93,7 +93,7 @@ Public Class ClsStage
                     stgl.LinkTo = txt_gl.UniqueID
                     Dim oEdit1 As SAPbouiCOM.EditText = ObjForm.Items.Item("txt_gl").Specific
                     oEdit1.DataBind.SetBound(True, "OPMG", "U_IKGLAC")
-                    AddChooseFromList1("CFL_GL", "1")
+                    AddChooseFromList("CFL_GL", "1")
                     oEdit1.ChooseFromListUID = "CFL_GL"
                     oEdit1.ChooseFromListAlias = "AcctCode"
 
@@ -102,7 +102,7 @@ Public Class ClsStage
                     ' Before the task list opens, restrict it to the tasks of this row's stage.
                     ' After a task is chosen, the same column is filled from the selection.
                     If pVal.ItemUID = "234000062" And pVal.ColUID = "U_IKTASK" And pVal.BeforeAction = True Then
-                        FilterGL(FormUID, pVal)
+                        FilterTasks(FormUID, pVal)
                     End If
                     If pVal.ItemUID = "234000062" And pVal.ColUID = "U_IKTASK" And pVal.BeforeAction = False Then
                         ChooseFromListCondition(FormUID, pVal)
@@ -113,15 +113,15 @@ Public Class ClsStage
                         Catch ex As Exception
                         End Try
                         Dim oRecordSet As SAPbobsCOM.Recordset
-                        Dim doctype As Object
+                        Dim currency As Object
                         oRecordSet = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-                        doctype = oDBs_Head.GetValue("U_IKCURR", 0)
-                        Dim enddate As String = oDBs_Head.GetValue("START", 0)
+                        currency = oDBs_Head.GetValue("U_IKCURR", 0)
+                        Dim startdate As String = oDBs_Head.GetValue("START", 0)
                         Dim query As String
                         ' The rate is looked up for the project START date exactly as the data
                         ' source returns it. Quotes in the currency code are doubled. With no rate
                         ' row, as for the local currency, the rate is 1.
-                        query = "select ""rate"" from ""ortt"" where ""ratedate""=" & "'" & enddate & "'" & " and ""Currency""=" & "'" + Replace(CStr(doctype), "'", "''") + "'"
+                        query = "select ""rate"" from ""ortt"" where ""ratedate""=" & "'" & startdate & "'" & " and ""Currency""=" & "'" + Replace(CStr(currency), "'", "''") + "'"
                         oRecordSet.DoQuery(query)
                         Dim rcnt As Object = oRecordSet.RecordCount
                         Dim rate As Double = oRecordSet.Fields.Item("rate").Value
@@ -200,8 +200,8 @@ Public Class ClsStage
         oRecordSet1 = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
         Dim qrry As String
-        Dim totaltot As Double
-        Dim totalinv As Double
+        Dim totalinvoices As Double
+        Dim totalorders As Double
         ' This runs from 1 to VisualRowCount - 1, so the last visible row is never processed.
         For i As Integer = 1 To objmatrix.VisualRowCount - 1
             ' Matrix row i is matched to the PMG4 lines whose LineId equals i for this project's
@@ -209,8 +209,8 @@ Public Class ClsStage
             qrry = "SELECT ""TYP"", ""Total"", ""DocDate""  FROM PMG4  Where ""AbsEntry""=" + "'" + oDBs_Head.GetValue("AbsEntry", 0).ToString() + "'" + " and ""LineId""=" + "'" + CStr(i) + "'"
             oRecordSet.DoQuery(qrry)
             For j As Integer = 0 To oRecordSet.RecordCount - 1
-                ' TYP 22 amounts go into totalinv, which is written to U_IKOPEN. TYP 18 amounts go
-                ' into totaltot, which is written to U_IKINV.
+                ' TYP 22 amounts go into totalorders, which is written to U_IKOPEN. TYP 18 amounts
+                ' go into totalinvoices, which is written to U_IKINV.
                 If oRecordSet.Fields.Item("TYP").Value = 22 And oRecordSet.Fields.Item("Total").Value <> 0 Then
                     Dim qrry2 As String
                     qrry2 = "select ""Rate"" from ""ORTT"" where ""RateDate""=" + "'" + oRecordSet.Fields.Item("DocDate").Value + "'" + "and ""Currency""=" + "'" + Replace(oDBs_Head.GetValue("U_IKCURR", 0), "'", "''") + "'"
@@ -218,21 +218,21 @@ Public Class ClsStage
                     ' The amount is divided by the rate for the document's own date, not the
                     ' project rate. For example, Total 1000 at Rate 4 adds 250 to the row. With no
                     ' rate row, as for the local currency, the rate is 1.
-                    totalinv = totalinv + (oRecordSet.Fields.Item("Total").Value / If(oRecordSet1.RecordCount = 0, 1, oRecordSet1.Fields.Item("Rate").Value))
+                    totalorders = totalorders + (oRecordSet.Fields.Item("Total").Value / If(oRecordSet1.RecordCount = 0, 1, oRecordSet1.Fields.Item("Rate").Value))
                 ElseIf oRecordSet.Fields.Item("TYP").Value = 18 And oRecordSet.Fields.Item("Total").Value <> 0 Then
                     Dim qrry2 As String
                     qrry2 = "select ""Rate"" from ""ORTT"" where ""RateDate""=" + "'" + oRecordSet.Fields.Item("DocDate").Value + "'" + "and ""Currency""=" + "'" + Replace(oDBs_Head.GetValue("U_IKCURR", 0), "'", "''") + "'"
                     oRecordSet1.DoQuery(qrry2)
-                    totaltot = totaltot + (oRecordSet.Fields.Item("Total").Value / If(oRecordSet1.RecordCount = 0, 1, oRecordSet1.Fields.Item("Rate").Value))
+                    totalinvoices = totalinvoices + (oRecordSet.Fields.Item("Total").Value / If(oRecordSet1.RecordCount = 0, 1, oRecordSet1.Fields.Item("Rate").Value))
                 End If
                 oRecordSet.MoveNext()
             Next
             ' Amounts are rounded to 2 decimals, and both sums are reset so each row only holds
             ' its own documents.
-            objmatrix.Columns.Item("U_IKINV").Cells.Item(i).Specific.value = Math.Round(totaltot, 2)
-            totaltot = 0
-            objmatrix.Columns.Item("U_IKOPEN").Cells.Item(i).Specific.value = Math.Round(totalinv, 2)
-            totalinv = 0
+            objmatrix.Columns.Item("U_IKINV").Cells.Item(i).Specific.value = Math.Round(totalinvoices, 2)
+            totalinvoices = 0
+            objmatrix.Columns.Item("U_IKOPEN").Cells.Item(i).Specific.value = Math.Round(totalorders, 2)
+            totalorders = 0
         Next
         ObjForm.Items.Item("234000013").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
     End Sub
@@ -249,8 +249,8 @@ Public Class ClsStage
 
         Dim qrry As String
         ' As in calcamt, the sums are rounded to 2 decimals only when they are written.
-        Dim totaltot As Double
-        Dim totalinv As Double
+        Dim totalinvoices As Double
+        Dim totalorders As Double
         For i As Integer = 1 To objmatrix.VisualRowCount - 1
             qrry = "SELECT ""TYP"", ""Total"", ""DocDate"",""DOCNUM""  FROM PMG4  Where ""AbsEntry""=" + "'" + oDBs_Head.GetValue("AbsEntry", 0).ToString() + "'" + " and ""LineId""=" + "'" + CStr(i) + "'"
             oRecordSet.DoQuery(qrry)
@@ -263,26 +263,26 @@ Public Class ClsStage
                     ' line Total. TYP 22 rows are looked up in OPOR and TYP 18 rows in OPCH.
                     qrry2 = "select ""DocTotal"" from ""OPOR"" where ""DocNum""=" + "'" + oRecordSet.Fields.Item("DOCNUM").Value.ToString + "'"
                     oRecordSet2.DoQuery(qrry2)
-                    totalinv = totalinv + (oRecordSet2.Fields.Item("DocTotal").Value / If(oRecordSet1.RecordCount = 0, 1, oRecordSet1.Fields.Item("Rate").Value))
+                    totalorders = totalorders + (oRecordSet2.Fields.Item("DocTotal").Value / If(oRecordSet1.RecordCount = 0, 1, oRecordSet1.Fields.Item("Rate").Value))
                 ElseIf oRecordSet.Fields.Item("TYP").Value = 18 And oRecordSet.Fields.Item("Total").Value <> 0 Then
                     Dim qrry2 As String
                     qrry2 = "select ""Rate"" from ""ORTT"" where ""RateDate""=" + "'" + oRecordSet.Fields.Item("DocDate").Value + "'" + "and ""Currency""=" + "'" + Replace(oDBs_Head.GetValue("U_IKCURR", 0), "'", "''") + "'"
                     oRecordSet1.DoQuery(qrry2)
                     qrry2 = "select ""DocTotal"" from ""OPCH"" where ""DocNum""=" + "'" + oRecordSet.Fields.Item("DOCNUM").Value.ToString + "'"
                     oRecordSet2.DoQuery(qrry2)
-                    totaltot = totaltot + (oRecordSet2.Fields.Item("DocTotal").Value / If(oRecordSet1.RecordCount = 0, 1, oRecordSet1.Fields.Item("Rate").Value))
+                    totalinvoices = totalinvoices + (oRecordSet2.Fields.Item("DocTotal").Value / If(oRecordSet1.RecordCount = 0, 1, oRecordSet1.Fields.Item("Rate").Value))
                 End If
                 oRecordSet.MoveNext()
             Next
-            objmatrix.Columns.Item("U_IKINVAT").Cells.Item(i).Specific.value() = Math.Round(totaltot, 2)
-            totaltot = 0
-            objmatrix.Columns.Item("U_IKONVAT").Cells.Item(i).Specific.value() = Math.Round(totalinv, 2)
-            totalinv = 0
+            objmatrix.Columns.Item("U_IKINVAT").Cells.Item(i).Specific.value() = Math.Round(totalinvoices, 2)
+            totalinvoices = 0
+            objmatrix.Columns.Item("U_IKONVAT").Cells.Item(i).Specific.value() = Math.Round(totalorders, 2)
+            totalorders = 0
         Next
         ObjForm.Items.Item("234000013").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
     End Sub
 
-    Sub AddChooseFromList1(ByVal UniqueId As String, ByVal ObjectType As String)
+    Sub AddChooseFromList(ByVal UniqueId As String, ByVal ObjectType As String)
         Dim ochoos As SAPbouiCOM.ChooseFromListCollection
         Dim ochoosrcd As SAPbouiCOM.ChooseFromList
         Dim ochoospara As SAPbouiCOM.ChooseFromListCreationParams
@@ -344,7 +344,7 @@ Public Class ClsStage
 
     End Sub
 
-    Sub FilterGL(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent)
+    Sub FilterTasks(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent)
         Try
             ObjForm = oApplication.Forms.Item(FormUID)
             Dim oCon As SAPbouiCOM.Conditions
@@ -361,11 +361,11 @@ Public Class ClsStage
             objmatrix = ObjForm.Items.Item("234000062").Specific
             ' The row's stage is the value selected in combo 234000004, and that value is what
             ' U_IKSID in @IK_TASK is matched against.
-            Dim lev1 As Object = objmatrix.Columns.Item("234000004").Cells.Item(pVal.Row).Specific.selected.Value
+            Dim stageid As Object = objmatrix.Columns.Item("234000004").Cells.Item(pVal.Row).Specific.selected.Value
             Dim oRecordSet As SAPbobsCOM.Recordset
             oRecordSet = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
-            oRecordSet.DoQuery("Select  ""Code"", ""Name"" From ""@IK_TASK"" where ""U_IKSID""=" + "'" + lev1 + "'" + " ")
+            oRecordSet.DoQuery("Select  ""Code"", ""Name"" From ""@IK_TASK"" where ""U_IKSID""=" + "'" + stageid + "'" + " ")
             Dim count As Integer = oRecordSet.RecordCount
             For i As Integer = 0 To oRecordSet.RecordCount - 1
                 ' Every condition except the last is joined to the next one with OR, so the list
