@@ -37,7 +37,7 @@ Public Class ClsStage
                     stpc.Height = item.Height
                     stpc.Specific.Caption = "Project Currency"
                     item = ObjForm.Items.Item("234000049")
-                    Dim txt_pc As SAPbouiCOM.Item = ObjForm.Items.Add("txt_pc", 16)
+                    Dim txt_pc As SAPbouiCOM.Item = ObjForm.Items.Add("txt_pc", SAPbouiCOM.BoFormItemTypes.it_EDIT)
                     txt_pc.Top = item.Top + 15
                     txt_pc.Left = item.Left
                     txt_pc.Width = item.Width
@@ -284,7 +284,6 @@ Public Class ClsStage
 
     Sub AddChooseFromList(ByVal UniqueId As String, ByVal ObjectType As String)
         Dim ochoos As SAPbouiCOM.ChooseFromListCollection
-        Dim ochoosrcd As SAPbouiCOM.ChooseFromList
         Dim ochoospara As SAPbouiCOM.ChooseFromListCreationParams
         ObjForm = oApplication.Forms.GetForm("234000045", oApplication.Forms.ActiveForm.TypeCount)
         ochoos = ObjForm.ChooseFromLists
@@ -294,7 +293,7 @@ Public Class ClsStage
         ochoospara.ObjectType = ObjectType
         ' A CFL UniqueID can be added only once per form. This is called only from FORM_LOAD, once
         ' for each id.
-        ochoosrcd = ochoos.Add(ochoospara)
+        ochoos.Add(ochoospara)
 
     End Sub
     Sub ChooseFromListCondition(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent)
@@ -310,20 +309,12 @@ Public Class ClsStage
         ' absorb this.
         oDT = oCFLEvento.SelectedObjects
 
-        ObjForm = oApplication.Forms.Item(pVal.FormUID)
-
         oDBs_Detail = ObjForm.DataSources.DBDataSources.Item("PMG1")
         oDBs_Head = ObjForm.DataSources.DBDataSources.Item("OPMG")
 
 
         If oCFL.UniqueID = "CFL_TASK" Then
             objmatrix = ObjForm.Items.Item("234000062").Specific
-            Dim oMatrix4 As SAPbouiCOM.Matrix
-            Dim oColumns4 As SAPbouiCOM.Columns
-            Dim oColumn4 As SAPbouiCOM.Column
-            oMatrix4 = ObjForm.Items.Item("234000062").Specific
-            oColumns4 = oMatrix4.Columns
-            oColumn4 = oColumns4.Item("U_IKTASK")
             ' Load the row into the data source before its task cell is written.
             objmatrix.GetLineData(pVal.Row)
             Try
@@ -347,10 +338,8 @@ Public Class ClsStage
     Sub FilterTasks(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent)
         Try
             ObjForm = oApplication.Forms.Item(FormUID)
-            Dim oCon As SAPbouiCOM.Conditions
             Dim oCons As SAPbouiCOM.Conditions
             Dim oCon1 As SAPbouiCOM.Condition
-            oCon = New SAPbouiCOM.Conditions
             Dim oCFL As SAPbouiCOM.ChooseFromList
             oCFL = ObjForm.ChooseFromLists.Item("CFL_TASK")
             ' Clear the conditions set for the previously edited row, so the filters don't pile up
@@ -366,7 +355,6 @@ Public Class ClsStage
             oRecordSet = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
             oRecordSet.DoQuery("Select  ""Code"", ""Name"" From ""@IK_TASK"" where ""U_IKSID""=" + "'" + stageid + "'" + " ")
-            Dim count As Integer = oRecordSet.RecordCount
             For i As Integer = 0 To oRecordSet.RecordCount - 1
                 ' Every condition except the last is joined to the next one with OR, so the list
                 ' shows any task of the stage. If the stage has no tasks, no condition is added
@@ -399,12 +387,8 @@ Public Class ClsStage
 
         oDBs_Head = ObjForm.DataSources.DBDataSources.Item("OPMG")
         oDBs_Detail = ObjForm.DataSources.DBDataSources.Item("PMG1")
-        Dim oColumns1 As SAPbouiCOM.Columns
-        Dim oColumn1 As SAPbouiCOM.Column
 
         objmatrix = ObjForm.Items.Item("234000062").Specific
-        oColumns1 = objmatrix.Columns
-        oColumn1 = oColumns1.Item("U_IKPC")
         ' GetLineData copies the row being edited into PMG1 before validation, so EXPCOSTS already
         ' holds the value just typed.
         objmatrix.GetLineData(pVal.Row)

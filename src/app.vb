@@ -80,23 +80,10 @@ Module SOLRAVEL
     End Sub
     Private Sub oApplication_MenuEvent(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean) Handles oApplication.MenuEvent
         Try
-            Dim oForm As SAPbouiCOM.Form
-            Try
-                oForm = oApplication.Forms.ActiveForm
-            Catch ex As Exception
-            End Try
-            Try
-                Try
-                    oForm = oApplication.Forms.ActiveForm
-                Catch ex As Exception
-                End Try
-                Select Case pVal.MenuUID
-                    Case "IK_TASK"
-                        If pVal.BeforeAction = False Then objUtilities.SAPXML("IK_TASK.xml", "IK_TASK")
-                End Select
-            Catch ex As Exception
-
-            End Try
+            Select Case pVal.MenuUID
+                Case "IK_TASK"
+                    If pVal.BeforeAction = False Then objUtilities.SAPXML("IK_TASK.xml", "IK_TASK")
+            End Select
         Catch ex As Exception
         End Try
     End Sub
