@@ -23,7 +23,7 @@ Public Class ClsStage
                     oColumn4 = oColumns4.Item("U_IKTASK")
                     ' The CFL has to exist on the form before a column or field can refer to its
                     ' UID.
-                    AddChooseFromList("CFL_TASK", "IK_TASK")
+                    AddChooseFromList1("CFL_TASK", "IK_TASK")
                     oColumn4.ChooseFromListUID = "CFL_TASK"
                     oColumn4.ChooseFromListAlias = "Name"
 
@@ -47,7 +47,7 @@ Public Class ClsStage
                     txtedit = ObjForm.Items.Item("txt_pc").Specific
                     ' Binding to OPMG.U_IKCURR saves the currency with the project record.
                     txtedit.DataBind.SetBound(True, "OPMG", "U_IKCURR")
-                    AddChooseFromList("CFL_PC", "37")
+                    AddChooseFromList1("CFL_PC", "37")
                     txtedit.ChooseFromListUID = "CFL_PC"
                     txtedit.ChooseFromListAlias = "CurrCode"
 
@@ -93,7 +93,7 @@ Public Class ClsStage
                     stgl.LinkTo = txt_gl.UniqueID
                     Dim oEdit1 As SAPbouiCOM.EditText = ObjForm.Items.Item("txt_gl").Specific
                     oEdit1.DataBind.SetBound(True, "OPMG", "U_IKGLAC")
-                    AddChooseFromList("CFL_GL", "1")
+                    AddChooseFromList1("CFL_GL", "1")
                     oEdit1.ChooseFromListUID = "CFL_GL"
                     oEdit1.ChooseFromListAlias = "AcctCode"
 
@@ -119,8 +119,8 @@ Public Class ClsStage
                         Dim startdate As String = oDBs_Head.GetValue("START", 0)
                         Dim query As String
                         ' The rate is looked up for the project START date exactly as the data
-                        ' source returns it. Quotes in the currency code are doubled. With no rate
-                        ' row, as for the local currency, the rate is 1.
+                        ' source returns it. Quotes in the currency code are doubled.
+                        ' With no rate row, as for the local currency, the rate is 1.
                         query = "select ""rate"" from ""ortt"" where ""ratedate""=" & "'" & startdate & "'" & " and ""Currency""=" & "'" + Replace(CStr(currency), "'", "''") + "'"
                         oRecordSet.DoQuery(query)
                         Dim rcnt As Object = oRecordSet.RecordCount
@@ -216,8 +216,8 @@ Public Class ClsStage
                     qrry2 = "select ""Rate"" from ""ORTT"" where ""RateDate""=" + "'" + oRecordSet.Fields.Item("DocDate").Value + "'" + "and ""Currency""=" + "'" + Replace(oDBs_Head.GetValue("U_IKCURR", 0), "'", "''") + "'"
                     oRecordSet1.DoQuery(qrry2)
                     ' The amount is divided by the rate for the document's own date, not the
-                    ' project rate. For example, Total 1000 at Rate 4 adds 250 to the row. With no
-                    ' rate row, as for the local currency, the rate is 1.
+                    ' project rate. For example, Total 1000 at Rate 4 adds 250 to the row.
+                    ' With no rate row, as for the local currency, the rate is 1.
                     totalorders = totalorders + (oRecordSet.Fields.Item("Total").Value / If(oRecordSet1.RecordCount = 0, 1, oRecordSet1.Fields.Item("Rate").Value))
                 ElseIf oRecordSet.Fields.Item("TYP").Value = 18 And oRecordSet.Fields.Item("Total").Value <> 0 Then
                     Dim qrry2 As String
@@ -282,8 +282,9 @@ Public Class ClsStage
         ObjForm.Items.Item("234000013").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
     End Sub
 
-    Sub AddChooseFromList(ByVal UniqueId As String, ByVal ObjectType As String)
+    Sub AddChooseFromList1(ByVal UniqueId As String, ByVal ObjectType As String)
         Dim ochoos As SAPbouiCOM.ChooseFromListCollection
+        Dim ochoosrcd As SAPbouiCOM.ChooseFromList
         Dim ochoospara As SAPbouiCOM.ChooseFromListCreationParams
         ObjForm = oApplication.Forms.GetForm("234000045", oApplication.Forms.ActiveForm.TypeCount)
         ochoos = ObjForm.ChooseFromLists
@@ -293,7 +294,7 @@ Public Class ClsStage
         ochoospara.ObjectType = ObjectType
         ' A CFL UniqueID can be added only once per form. This is called only from FORM_LOAD, once
         ' for each id.
-        ochoos.Add(ochoospara)
+        ochoosrcd = ochoos.Add(ochoospara)
 
     End Sub
     Sub ChooseFromListCondition(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent)
@@ -338,8 +339,10 @@ Public Class ClsStage
     Sub FilterTasks(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent)
         Try
             ObjForm = oApplication.Forms.Item(FormUID)
+            Dim oCon As SAPbouiCOM.Conditions
             Dim oCons As SAPbouiCOM.Conditions
             Dim oCon1 As SAPbouiCOM.Condition
+            oCon = New SAPbouiCOM.Conditions
             Dim oCFL As SAPbouiCOM.ChooseFromList
             oCFL = ObjForm.ChooseFromLists.Item("CFL_TASK")
             ' Clear the conditions set for the previously edited row, so the filters don't pile up
@@ -350,11 +353,12 @@ Public Class ClsStage
             objmatrix = ObjForm.Items.Item("234000062").Specific
             ' The row's stage is the value selected in combo 234000004, and that value is what
             ' U_IKSID in @IK_TASK is matched against.
-            Dim stageid As Object = objmatrix.Columns.Item("234000004").Cells.Item(pVal.Row).Specific.selected.Value
+            Dim lev1 As Object = objmatrix.Columns.Item("234000004").Cells.Item(pVal.Row).Specific.selected.Value
             Dim oRecordSet As SAPbobsCOM.Recordset
             oRecordSet = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
-            oRecordSet.DoQuery("Select  ""Code"", ""Name"" From ""@IK_TASK"" where ""U_IKSID""=" + "'" + stageid + "'" + " ")
+            oRecordSet.DoQuery("Select  ""Code"", ""Name"" From ""@IK_TASK"" where ""U_IKSID""=" + "'" + lev1 + "'" + " ")
+            Dim count As Integer = oRecordSet.RecordCount
             For i As Integer = 0 To oRecordSet.RecordCount - 1
                 ' Every condition except the last is joined to the next one with OR, so the list
                 ' shows any task of the stage. If the stage has no tasks, no condition is added
